@@ -75,6 +75,166 @@ Partial Public Class BravaVio
         Return DirectCast(data, BravaVio.LicensingData).AllowTrial
     End Function
 
+    Friend Shared Function GetLicensedObjects(ByVal data As Object) As BravaVio.LicensedObjectList
+        Return DirectCast(data, BravaVio.LicensingData).LicensedObjects
+    End Function
+
+    Friend Shared Function GetInstallDate(ByVal data As Object) As DateTimeOffset
+        Return DirectCast(data, BravaVio.LicensingData).InstallDate
+    End Function
+
+    Friend Shared Sub SetInstallDate(ByVal data As Object, ByVal value As DateTimeOffset)
+        DirectCast(data, BravaVio.LicensingData).InstallDate = value
+    End Sub
+
+    Friend Shared Function GetLicenseDuration(ByVal data As Object) As TimeSpan
+        Return DirectCast(data, BravaVio.LicensingData).LicenseDuration
+    End Function
+
+    Friend Shared Sub SetLicenseDuration(ByVal data As Object, ByVal value As TimeSpan)
+        DirectCast(data, BravaVio.LicensingData).LicenseDuration = value
+    End Sub
+
+    Friend Shared Function GetTrialDuration(ByVal data As Object) As TimeSpan
+        Return DirectCast(data, BravaVio.LicensingData).TrialDuration
+    End Function
+
+    Friend Shared Sub SetTrialDuration(ByVal data As Object, ByVal value As TimeSpan)
+        DirectCast(data, BravaVio.LicensingData).TrialDuration = value
+    End Sub
+
+    Friend Shared Function GetNumberOfLicenses(ByVal data As Object) As Integer
+        Return DirectCast(data, BravaVio.LicensingData).NumberOfLicenses
+    End Function
+
+    Friend Shared Sub SetNumberOfLicenses(ByVal data As Object, ByVal value As Integer)
+        DirectCast(data, BravaVio.LicensingData).NumberOfLicenses = value
+    End Sub
+
+    Friend Shared Function GetSerial(ByVal data As Object) As String
+        Return DirectCast(data, BravaVio.LicensingData).Serial
+    End Function
+
+    Friend Shared Sub SetSerial(ByVal data As Object, ByVal value As String)
+        DirectCast(data, BravaVio.LicensingData).Serial = value
+    End Sub
+
+    Friend Shared Function GetLicensedProduct(ByVal data As Object) As String
+        Return DirectCast(data, BravaVio.LicensingData).LicensedProduct
+    End Function
+
+    Friend Shared Sub SetLicensedProduct(ByVal data As Object, ByVal value As String)
+        DirectCast(data, BravaVio.LicensingData).LicensedProduct = value
+    End Sub
+
+    Friend Shared Sub SetAllowTrial(ByVal data As Object, ByVal value As Boolean)
+        DirectCast(data, BravaVio.LicensingData).AllowTrial = value
+    End Sub
+
+    Friend Shared Function GetLastVerificationDate2(ByVal data As Object) As DateTimeOffset
+        Return DirectCast(data, BravaVio.LicensingData).LastVerificationDate
+    End Function
+
+    Friend Shared Sub SetLastVerificationDate(ByVal data As Object, ByVal value As DateTimeOffset)
+        DirectCast(data, BravaVio.LicensingData).LastVerificationDate = value
+    End Sub
+
+    Friend Shared Function GetLicenseExpiration(ByVal data As Object) As DateTimeOffset
+        Return DirectCast(data, BravaVio.LicensingData).LicenseExpirationOverride
+    End Function
+
+    Friend Shared Sub SetLicenseExpirationOverride(ByVal data As Object, ByVal value As DateTimeOffset)
+        DirectCast(data, BravaVio.LicensingData).LicenseExpirationOverride = value
+    End Sub
+
+    Friend Shared Function GetLicensingMode2(ByVal data As Object) As BravaVio.LicensingMode
+        Return DirectCast(data, BravaVio.LicensingData).LicensingMode
+    End Function
+
+    Friend Shared Sub SetLicensingMode(ByVal data As Object, ByVal value As BravaVio.LicensingMode)
+        DirectCast(data, BravaVio.LicensingData).LicensingMode = value
+    End Sub
+
+    Friend Shared Function GetLicensedObjectId(ByVal item As Object) As String
+        Return DirectCast(item, BravaVio.LicensedObject).ID
+    End Function
+
+    Friend Shared Function GetForceDisable(ByVal item As Object) As Boolean
+        Return DirectCast(item, BravaVio.LicensedObject).ForceDisable
+    End Function
+
+    Friend Shared Function GetDBName(ByVal item As Object) As String
+        Return DirectCast(item, BravaVio.LicensedObject).DBName
+    End Function
+
+    Friend Shared Function GetName(ByVal item As Object) As String
+        Return DirectCast(item, BravaVio.LicensedObject).Name
+    End Function
+
+    Friend Shared Function GetMachineName(ByVal item As Object) As String
+        Return DirectCast(item, BravaVio.LicensedObject).MachineName
+    End Function
+
+    Friend Shared Function GetSerialNumber(ByVal item As Object) As String
+        Return DirectCast(item, BravaVio.LicensedObject).SerialNumber
+    End Function
+
+    Friend Shared Sub SetSerialNumber(ByVal item As Object, ByVal value As String)
+        DirectCast(item, BravaVio.LicensedObject).SerialNumber = value
+    End Sub
+
+    Friend Shared Function GetLicensedObjectType2(ByVal item As Object) As BravaVio.LicensedObjectType
+        Return DirectCast(item, BravaVio.LicensedObject).Type
+    End Function
+
+    Friend Shared Function GetLastVerificationDate(ByVal item As Object) As DateTimeOffset
+        Return DirectCast(item, BravaVio.LicensedObject).LastVerificationDate
+    End Function
+
+    Friend Shared Function GetCurrentOffsetTime() As DateTimeOffset
+        Return DateTimeOffset.Now
+    End Function
+
+    Friend Shared Function GetCurrentTime() As DateTime
+        Return DateTime.Now
+    End Function
+
+    Friend Shared Function GetMachineName() As String
+        Return Environment.MachineName
+    End Function
+
+    Friend Shared Sub WriteEventLog(ByVal AppName As String, ByVal Message As String, ByVal Type As EventLogEntryType)
+        FrameworkStore.CommonUtilities.CreateEventLog(AppName, Message, Type)
+    End Sub
+
+    Friend Shared Function ReadRegistryString(ByVal Hive As Microsoft.Win32.RegistryHive, ByVal Key As String, ByVal ValueName As String) As String
+        Return FrameworkStore.CommonUtilities.ReadRegStr(Hive, Key, ValueName)
+    End Function
+
+    Friend Shared Function IsDateEmpty(ByVal value As DateTimeOffset) As Boolean
+        Return FrameworkStore.CommonUtilities.DateIsNothing(value)
+    End Function
+
+    Friend Shared Function IsInString(ByVal Haystack As String, ByVal Needle As String) As Boolean
+        Return FrameworkStore.CommonUtilities.IsInStr(Haystack, Needle)
+    End Function
+
+    Friend Shared Function HtmlDecodeText(ByVal text As Object) As String
+        Return HttpUtility.HtmlDecode(DirectCast(text, String))
+    End Function
+
+    Friend Shared Function HtmlDecodeValue(ByVal text As Object) As String
+        Return HttpUtility.HtmlDecode(DirectCast(text, String))
+    End Function
+
+    Friend Shared Function HtmlEncodeValue(ByVal text As Object) As String
+        Return HttpUtility.HtmlEncode(DirectCast(text, String))
+    End Function
+
+    Friend Shared Function GetErrorMessage(ByVal response As Object) As String
+        Return DirectCast(response, BravaVio.WebServiceResponse).ErrorMessage
+    End Function
+
     ''' <summary>
     ''' This is the licence record exchanged as XML. Dates and durations are carried as text through
     ''' the ForXML properties.
@@ -116,7 +276,7 @@ Partial Public Class BravaVio
                 Me._productName = value
             End Set
         End Property
-        Public Property Type() As LicensingMode
+        Public Property LicensingMode() As LicensingMode
             Get
                 Return Me._licensingMode
             End Get
@@ -273,7 +433,7 @@ Partial Public Class BravaVio
             ' offset.
             Me.LastVerificationDate = System.DateTimeOffset.Parse(Now)
             Me.LicensedObjects = New BravaVio.LicensedObjectList
-            Me.Type = BravaVio.LicensingMode.PerpetualMachineSerial
+            Me.LicensingMode = BravaVio.LicensingMode.PerpetualMachineSerial
             Me.InstallDate = System.DateTimeOffset.Parse(Now)
             Me.NumberOfLicenses = 0
             ' This writes the field rather than the property, so the setter does not recompute the
