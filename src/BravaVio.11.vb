@@ -64,6 +64,7 @@ Partial Public Class BravaVio
         WindowsUser
         Database
         ACTUser
+        DatabaseObject
     End Enum
 
 End Class

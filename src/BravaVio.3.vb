@@ -66,7 +66,7 @@ Partial Public Class BravaVio
 
         'remove the licensed objects without id and name
         For af As Integer = LicenseData.LicensedObjects.Count - 1 To 0 Step -1
-            If LicenseData.LicensedObjects(af).LicensedObjectId.Trim.Length = 0 And LicenseData.LicensedObjects(af).Name.Trim.Length = 0 Then
+            If LicenseData.LicensedObjects(af).ID.Trim.Length = 0 And LicenseData.LicensedObjects(af).Name.Trim.Length = 0 Then
                 LicenseData.LicensedObjects.RemoveAt(af)
             End If
         Next
@@ -178,7 +178,7 @@ Partial Public Class BravaVio
             ' Matches are collected first and removed afterwards, so the index loop never runs
             ' over a list that is shrinking.
             For i = 0 To GData.LicensedObjects.Count - 1
-                If GData.LicensedObjects(i).LicensedObjectId = Me.GetLicensedObject Then
+                If GData.LicensedObjects(i).ID = Me.GetLicensedObject Then
                     RemoveLic.Add(GData.LicensedObjects(i))
                 End If
             Next

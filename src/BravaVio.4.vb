@@ -75,7 +75,7 @@ Partial Public Class BravaVio
         Dim localData As BravaVio.LicensingData = GetLocalLicensingData(BravaVio.LicensingMode.Unknown)
 
         'Step 2: Add renewal key
-        localData.NextLicensingKey = RenewalKey
+        localData.RenewalKey = RenewalKey
 
         'Step 3: Send to the web service and look for server response
         Dim service As New BravaVioWS.BravaVioWS()

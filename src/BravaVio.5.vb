@@ -49,7 +49,7 @@ Partial Public Class BravaVio
 
             Select Case _licensingMode
 
-                Case LicensingMode.DATABASEv2, LicensingMode.DATABASEv2W, LicensingMode.DATABASEv3W
+                Case LicensingMode.TimedDBLicense, LicensingMode.TimedACTUserLicense, LicensingMode.PerpetualACTUserLicense
 
 
                     Dim tblName As String = "Licensing_" & GetRegistryName(ProductName2)
@@ -125,10 +125,10 @@ Partial Public Class BravaVio
 
                             ' Expiry dates in or before 2000 are ignored. The merged license gets
                             ' the earliest expiry that remains.
-                            If Not IsDateEmpty(licd.LicenseExpiration) Then
-                                If licd.LicenseExpiration.Year > 2000 Then
-                                    If licd.LicenseExpiration.Ticks < expDate.Ticks Then
-                                        expDate = licd.LicenseExpiration
+                            If Not IsDateEmpty(licd.LicenseExpirationOverride) Then
+                                If licd.LicenseExpirationOverride.Year > 2000 Then
+                                    If licd.LicenseExpirationOverride.Ticks < expDate.Ticks Then
+                                        expDate = licd.LicenseExpirationOverride
                                     End If
                                 End If
                             End If
@@ -205,9 +205,9 @@ Partial Public Class BravaVio
                                                 ' well as "-", " " and "_". The first object with a
                                                 ' given key wins, and later duplicates from other
                                                 ' records are dropped.
-                                                If d.ContainsKey(UCase(licd.LicensedObjects(ctr2).ObjectId.Replace("-", "").Replace(" ", "").Replace("_", "").Replace(".", "").Replace("/", ""))) = False Then
+                                                If d.ContainsKey(UCase(licd.LicensedObjects(ctr2).ID.Replace("-", "").Replace(" ", "").Replace("_", "").Replace(".", "").Replace("/", ""))) = False Then
 
-                                                    d.Add(UCase(licd.LicensedObjects(ctr2).ObjectId.Replace("-", "").Replace(" ", "").Replace("_", "").Replace(".", "").Replace("/", "")), licd.LicensedObjects(ctr2))
+                                                    d.Add(UCase(licd.LicensedObjects(ctr2).ID.Replace("-", "").Replace(" ", "").Replace("_", "").Replace(".", "").Replace("/", "")), licd.LicensedObjects(ctr2))
                                                     lo.Add(licd.LicensedObjects(ctr2))
 
                                                 End If
@@ -247,7 +247,7 @@ Partial Public Class BravaVio
                         ' been checked yet. Only database-type objects are filtered.
                         For ctr6 = lo.Count - 1 To 0 Step -1
 
-                            Select Case lo(ctr6).ObjectType
+                            Select Case lo(ctr6).Type
 
                                 Case LicensedObjectType.Database, LicensedObjectType.DatabaseObject
 
@@ -319,7 +319,7 @@ Partial Public Class BravaVio
 
                         If expDate.Ticks < DateTimeOffset.MaxValue.Ticks Then
                             If expDate.Year > 2000 Then
-                                li.LicenseExpiration = expDate
+                                li.LicenseExpirationOverride = expDate
                             End If
                         End If
 

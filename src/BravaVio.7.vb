@@ -122,10 +122,10 @@ Partial Public Class BravaVio
 
                     res = New LicensingData
                     res.Serial = LicensedProduct
-                    res.SerialExpiryDate = TrialPeriod
-                    res.LicenseExpiryDate = _licenseSpan
-                    res.LicensedObject = AllowFallback
-                    res.Mode = _licensingMode
+                    res.TrialDuration = TrialPeriod
+                    res.LicenseDuration = _licenseSpan
+                    res.AllowTrial = AllowFallback
+                    res.LicensingMode = _licensingMode
 
                 Else
                     objWS = New BravaVioWS.BravaVioWS()
@@ -157,11 +157,11 @@ Partial Public Class BravaVio
                             Dim S As New System.Xml.Serialization.XmlSerializer(GetType(WebServiceResponse))
                             W0 = S.Deserialize(StringToStream(strLic))
 
-                            If Len(Trim(W0.Message)) > 0 Then
+                            If Len(Trim(W0.ErrorMessage)) > 0 Then
                                 ' Thrown inside the inner Try, so a service error message also
                                 ' leads to the manual retrieval below instead of reaching the
                                 ' caller.
-                                Throw New Exception(GetLocalizedText(2748) & Serial & GetLocalizedText(2892) & W0.Message)
+                                Throw New Exception(GetLocalizedText(2748) & Serial & GetLocalizedText(2892) & W0.ErrorMessage)
                             End If
 
                         ElseIf strLic.Contains(GetLocalizedText(6026)) Then

@@ -281,7 +281,7 @@ Partial Public Class BravaVio
             If (AllowFallback) Then
 
                 Dim ld = Me.GetLocalLicensingData(LicensingMode.Unknown)
-                Dim lts = ld.TrialStartDate
+                Dim lts = ld.InstallDate
                 lts = lts.Add(ld.TrialDuration)
 
                 Dim ts = New TimeSpan(lts.Ticks - DateTime.Now.Ticks)
@@ -336,7 +336,7 @@ Partial Public Class BravaVio
                 Dim ld = Me.GetLocalLicensingData(LicensingMode.Unknown)
                 ' By default the end date is TrialStartDate plus LicenseDuration. For example, a
                 ' start of 1 March plus 30 days ends on 31 March.
-                Dim _end_ts = ld.TrialStartDate
+                Dim _end_ts = ld.InstallDate
                 _end_ts = _end_ts.Add(ld.LicenseDuration)
 
                 Dim ts = New TimeSpan(_end_ts.Ticks - DateTime.Now.Ticks)
@@ -383,7 +383,7 @@ Partial Public Class BravaVio
                 Catch ex As Exception
                 End Try
 
-                str = ld.SerialNumber
+                str = ld.Serial
 
             Catch ex As Exception
             End Try
