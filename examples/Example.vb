@@ -39,7 +39,8 @@ Module Example
                                            data.NumberOfLicenses = CInt(args(5))
                                            data.LicensingMode = mode
                                            data.LicensedProduct = product
-                                           data.LicensedObjects.Add(New BravaVio.LicensedObject(vio.GetLicensedObjectType(), vio.GetLicensedObjectName(), vio.GetLicensedObject(), "", Environment.MachineName, args(4), False, DateTimeOffset.Now))
+                                           Dim id As String = vio.GetLicensedObject()
+                                           data.LicensedObjects.Add(New BravaVio.LicensedObject(vio.GetLicensedObjectType(), id, id, "", Environment.MachineName, args(4), False, DateTimeOffset.Now))
                                            Return vio.RegisterSerial(data)
                                        End Function)
             Case "unregister"
