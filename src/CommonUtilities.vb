@@ -71,12 +71,11 @@ Partial Module CommonUtilities
     ''' <remarks></remarks>
     Friend Function Encrypt(ByVal Input As String, Optional ByVal ASCIISafe As Boolean = False) As String
         ' Cipher, CipherKey and CipherIV must already be assigned. Ciphertext bytes become a
-        ' string through the machine's ANSI code page, so the encrypting and decrypting
-        ' machines must share that code page for the text to round-trip.
+        ' string through Latin-1, one character per byte, so any byte survives the round trip.
         Dim bIn() As Byte = StringToByteArray(Input)
         Cipher.IV = CipherIV
         Cipher.Key = CipherKey
-        Dim Output As String = ByteArrayToString(Cipher.CreateEncryptor().TransformFinalBlock(bIn, 0, bIn.Length))
+        Dim Output As String = System.Text.Encoding.GetEncoding(28591).GetString(Cipher.CreateEncryptor().TransformFinalBlock(bIn, 0, bIn.Length))
         ' With ASCIISafe each ciphertext character becomes two hex digits, e.g. code 10
         ' becomes "0A", which doubles the length.
         If ASCIISafe = False Then Return Output
@@ -92,7 +91,7 @@ Partial Module CommonUtilities
         ' Hex decoding runs before decryption, the reverse of the order in Encrypt.
         If ASCIISafe = True Then Input = DecodeHex(Input)
         Dim tInRet As String = Input
-        Dim bIn() As Byte = StringToByteArray(Input)
+        Dim bIn() As Byte = System.Text.Encoding.GetEncoding(28591).GetBytes(Input)
         ' The decryptor is built once from CipherKey and CipherIV and then reused. Later
         ' changes to the key or IV do not affect Decrypt until Decryptor is set back to
         ' Nothing. Encrypt, by contrast, rebuilds its encryptor on every call.
@@ -138,10 +137,10 @@ Partial Module CommonUtilities
         Dim CharA As String
         ReturnStr = ""
         For Ln = 1 To Len(Input)
-            ' Asc gives the ANSI code of the character, so two digits per character hold only
-            ' while that code is 0 to 255. Codes below 16 get a leading zero so the output
-            ' splits into fixed pairs.
-            CharA = Hex(Asc(Mid(Input, Ln, 1)))
+            ' AscW gives the character's code, so two digits per character hold only while
+            ' that code is 0 to 255. Codes below 16 get a leading zero so the output splits
+            ' into fixed pairs.
+            CharA = Hex(AscW(Mid(Input, Ln, 1)))
             If Len(CharA) = 1 Then CharA = "0" & CharA
             ReturnStr = ReturnStr & CharA
         Next
@@ -158,14 +157,14 @@ Partial Module CommonUtilities
         Dim CharA As String
         Dim ByteA As New List(Of Byte)
         ' Input length must be even; an odd length makes Substring throw on the last pair.
-        ' "4142" becomes the bytes 0x41 and 0x42, which are then decoded through the ANSI code
-        ' page.
+        ' "4142" becomes the bytes 0x41 and 0x42, which are then decoded through Latin-1, one
+        ' character per byte.
         For Ln = 0 To Input.Length - 1 Step 2
             CharA = Input.Substring(Ln, 2)
             ByteA.Add(Convert.ToByte(CharA, 16))
         Next
 
-        Return ByteArrayToString(ByteA.ToArray())
+        Return System.Text.Encoding.GetEncoding(28591).GetString(ByteA.ToArray())
     End Function
     ''' <summary>
     ''' Reads a string value from the registry
@@ -204,6 +203,7 @@ Partial Module CommonUtilities
                 ' A non-string value is converted to text by late binding. One that cannot be
                 ' converted throws, is swallowed, and leaves "".
                 Ret = SubKey.GetValue(ValueName)
+                SubKey.Close()
             End If
             If Ret Is Nothing Then Ret = ""
         Catch ex As Exception
@@ -335,19 +335,23 @@ Partial Module CommonUtilities
                     mKey = Microsoft.Win32.Registry.PerformanceData
             End Select
             ' Each path segment is created if absent and then reopened writable, so the full
-            ' path exists before SetValue. A String value is stored as REG_SZ.
+            ' path exists before SetValue; each key is closed once it is no longer needed. A
+            ' String value is stored as REG_SZ.
             Keys = Split(Key, "\")
             Max = (Keys.Length - 1)
             For Ln = 0 To Max
                 If SubKey Is Nothing Then
-                    mKey.CreateSubKey(Keys(Ln))
+                    mKey.CreateSubKey(Keys(Ln)).Close()
                     SubKey = mKey.OpenSubKey(Keys(Ln), True)
                 Else
-                    SubKey.CreateSubKey(Keys(Ln))
+                    SubKey.CreateSubKey(Keys(Ln)).Close()
+                    Dim ParentKey As Microsoft.Win32.RegistryKey = SubKey
                     SubKey = SubKey.OpenSubKey(Keys(Ln), True)
+                    ParentKey.Close()
                 End If
             Next
             SubKey.SetValue(ValueName, Value)
+            SubKey.Close()
             Return True
         Catch ex As Exception
             ' Failures return False and, unless NoErrors is True, also show a message box
@@ -507,7 +511,7 @@ Partial Module CommonUtilities
     ''' <remarks></remarks>
     Friend Function StringToByteArray(ByVal Input As String) As Byte()
         ' Encoding.Default is the machine's ANSI code page, and characters outside it do not
-        ' survive a round trip. Encryption, hex encoding, Base64 and GStr all depend on this
+        ' survive a round trip. Encryption's plaintext, Base64 and GStr depend on this
         ' encoding.
         Return System.Text.Encoding.Default.GetBytes(Input)
     End Function
@@ -1073,7 +1077,7 @@ Partial Module CommonUtilities
         Dim ConnectionName As String
         Dim RemainingPath As String
         Dim UncPath As String
-        PadData = File.OpenText(PADPath).ReadToEnd()
+        PadData = File.ReadAllText(PADPath)
         ' The server value runs from just after "DBSvr=" to the next carriage return, so one
         ' must follow the value. Without one, the length passed to Mid goes negative and
         ' throws.
@@ -1184,12 +1188,12 @@ Partial Module CommonUtilities
     ''' <remarks></remarks>
     Friend Function GetDatabaseNameFromPad(ByVal PADPath As String) As String
         Dim MediaCName As String
-        MediaCName = File.OpenText(PADPath).ReadToEnd()
+        MediaCName = File.ReadAllText(PADPath)
         Dim At As Integer
         Dim FMediaCName As String
         Dim EndNetBIOS As Integer
         At = InStr(MediaCName, "DBPath=\\")
-        FMediaCName = Mid(MediaCName, At + 6, Len(MediaCName))
+        FMediaCName = Mid(MediaCName, At + 9, Len(MediaCName))
         ' The value ends at the next carriage return, which must follow it in the file.
         EndNetBIOS = InStr(FMediaCName, vbCr)
         Return Mid(FMediaCName, 1, EndNetBIOS - 1)

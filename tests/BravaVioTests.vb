@@ -46,7 +46,7 @@ Public Class BravaVioTests
     End Sub
 
     <Fact>
-    Public Sub LicensingDataSurvivesXml()
+    Public Sub LicensingDataSurvivesXmlAndTheCipher()
         Dim data As New BravaVio.LicensingData()
         data.InstallDate = New DateTimeOffset(2024, 2, 29, 13, 45, 10, 123, TimeSpan.FromHours(5.5))
         data.LastVerificationDate = New DateTimeOffset(2025, 7, 1, 8, 0, 0, TimeSpan.FromHours(-7))
@@ -61,7 +61,8 @@ Public Class BravaVioTests
         Dim writer As New StringWriter()
         Dim serializer As New XmlSerializer(GetType(BravaVio.LicensingData))
         serializer.Serialize(writer, data)
-        Dim back = CType(serializer.Deserialize(New StringReader(writer.ToString())), BravaVio.LicensingData)
+        Dim stored As String = CommonUtilities.Encrypt(writer.ToString(), True)
+        Dim back = CType(serializer.Deserialize(New StringReader(CommonUtilities.Decrypt(stored, True))), BravaVio.LicensingData)
 
         For Each pair In {({data.InstallDate, back.InstallDate}), ({data.LastVerificationDate, back.LastVerificationDate}), ({data.LicenseExpirationOverride, back.LicenseExpirationOverride})}
             Assert.Equal(pair(0).UtcTicks, pair(1).UtcTicks)
@@ -77,6 +78,14 @@ Public Class BravaVioTests
         Assert.Equal("DOM\<x>&'y'", item.ID)
         Assert.Equal("AB-12", item.SerialNumber)
         Assert.Equal(New DateTime(2026, 3, 4), item.LastVerificationDate.DateTime)
+    End Sub
+
+    <Fact>
+    Public Sub DatabaseNameFromPadFollowsDBPath()
+        Dim pad As String = Path.GetTempFileName()
+        File.WriteAllText(pad, "DBSvr=SRV01" & vbCrLf & "DBPath=\\SRV01\Data\Demo.pad" & vbCrLf)
+        Assert.Equal("SRV01\Data\Demo.pad", CommonUtilities.GetDatabaseNameFromPad(pad))
+        File.Delete(pad)
     End Sub
 
     <Fact>
