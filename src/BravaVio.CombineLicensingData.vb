@@ -149,7 +149,7 @@ Partial Public Class BravaVio
     ''' Returns Object, so callers wrap it in CStr.
     ''' </summary>
     Friend Shared Function GetLocalizedText(ByVal e As Integer) As Object
-        Return Resources.StringTable.ol99ukmDA(e)
+        Return Resources.StringTable.GetString(e)
     End Function
 
 End Class

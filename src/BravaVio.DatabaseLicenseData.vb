@@ -52,7 +52,7 @@ Partial Public Class BravaVio
                 Case LicensingMode.TimedDBLicense, LicensingMode.TimedACTUserLicense, LicensingMode.PerpetualACTUserLicense
 
 
-                    Dim tblName As String = "Licensing_" & GetRegistryName(ProductName2)
+                    Dim tblName As String = "Licensing_" & GetRegistryName(_productName)
                     Try
 
                         Dim dtNew As New DataTable("tmp")
@@ -103,7 +103,7 @@ Partial Public Class BravaVio
                         Dim _evlevanRes As String
                         Dim f As XmlSerializer = New XmlSerializer(GetType(LicensingData))
                         Dim lic As String = ""
-                        Dim _kqclicRes As String = ""
+                        Dim serialKeys As String = ""
 
                         Dim licd As LicensingData
                         Dim ctr2 As Integer
@@ -260,41 +260,41 @@ Partial Public Class BravaVio
                         Next
 
 
-                        Dim _kqclicResA() As String
+                        Dim objectSerials() As String
                         Dim ctr7 As Integer
                         Dim ctr8 As Integer
 
                         lic = ""
-                        _kqclicRes = ""
+                        serialKeys = ""
 
                         For ctr7 = 0 To lo.Count - 1
 
-                            _kqclicResA = Nothing
+                            objectSerials = Nothing
 
                             If lo(ctr7).SerialNumber.Contains(";") Then
-                                _kqclicResA = lo(ctr7).SerialNumber.Split(";"c)
+                                objectSerials = lo(ctr7).SerialNumber.Split(";"c)
                             Else
                                 ' A serial without ";" is wrapped so that the loop below treats
                                 ' both cases the same way.
-                                _kqclicResA = New String() {CStr(lo(ctr7).SerialNumber)}
+                                objectSerials = New String() {CStr(lo(ctr7).SerialNumber)}
                             End If
 
 
-                            For ctr8 = 0 To _kqclicResA.Length - 1
+                            For ctr8 = 0 To objectSerials.Length - 1
 
-                                If Not _kqclicRes.Contains(UCase(_kqclicResA(ctr8).Replace("-", "").Replace(" ", "").Replace("_", ""))) Then
+                                If Not serialKeys.Contains(UCase(objectSerials(ctr8).Replace("-", "").Replace(" ", "").Replace("_", ""))) Then
 
-                                    If Len(_kqclicRes) > 0 Then
-                                        _kqclicRes &= ";"
+                                    If Len(serialKeys) > 0 Then
+                                        serialKeys &= ";"
                                     End If
 
-                                    _kqclicRes &= UCase(_kqclicResA(ctr8).Replace("-", "").Replace(" ", "").Replace("_", ""))
+                                    serialKeys &= UCase(objectSerials(ctr8).Replace("-", "").Replace(" ", "").Replace("_", ""))
 
                                     If Len(lic) > 0 Then
                                         lic &= ";"
                                     End If
 
-                                    lic &= _kqclicResA(ctr8)
+                                    lic &= objectSerials(ctr8)
 
                                 End If
 
@@ -305,7 +305,7 @@ Partial Public Class BravaVio
 
                         'last create license data object
                         li = New LicensingData
-                        li.LicensedProduct = ProductName2
+                        li.LicensedProduct = _productName
                         li.Serial = lic
                         li.NumberOfLicenses = objcnt
                         li.LicensingMode = _licensingMode

@@ -269,9 +269,9 @@ Partial Public Class BravaVio
                 ' Forced calls within 5 seconds of the last completed refresh return without doing
                 ' anything. For example, a refresh at 10:00:00 followed by a forced call at
                 ' 10:00:03 gives 3 s, which is under 5, so the sub exits. Before the first refresh
-                ' _expirationCache is the default value, so the gap is huge and the call goes
+                ' _lastRefreshTime is the default value, so the gap is huge and the call goes
                 ' ahead.
-                timeSinceLastAttempt = TimeSpan.FromTicks(GetCurrentTime().Ticks - _expirationCache.Ticks)
+                timeSinceLastAttempt = TimeSpan.FromTicks(GetCurrentTime().Ticks - _lastRefreshTime.Ticks)
                 If (timeSinceLastAttempt.TotalSeconds < 5) Then
                     Exit Sub
                 End If
@@ -319,8 +319,8 @@ Partial Public Class BravaVio
                 WriteEventLog("BravaVio", "Serial:" & SerializeObjectXML(value), EventLogEntryType.Information)
             End If
             If (Not (value Is Nothing)) Then
-                Dim licensenumbers As String
-                Dim licensenumbers2 As String
+                Dim serialKeys As String
+                Dim serials As String
                 Try
                     ' Server errors are swallowed here. The refresh data then stays Nothing, the
                     ' merge is skipped and the local data is still saved unchanged.
@@ -347,23 +347,23 @@ Partial Public Class BravaVio
 
                     ' now update the licensed objects from the server if any
                     Dim sc As Integer = 0
-                    ' Walk backwards so that RemoveAt(i3) does not shift the indexes of local
+                    ' Walk backwards so that RemoveAt(i) does not shift the indexes of local
                     ' objects that have not been visited yet.
-                    For i3 As Integer = GetLicensedObjects(value).Count - 1 To 0 Step -1
-                        Dim item As BravaVio.LicensedObject = GetLicensedObjects(value).Item(i3)
-                        For j3 As Integer = 0 To GetLicensedObjects(licensingDataServerActivationRefresh).Count - 1
-                            Dim lo2 As BravaVio.LicensedObject = GetLicensedObjects(licensingDataServerActivationRefresh).Item(j3)
+                    For i As Integer = GetLicensedObjects(value).Count - 1 To 0 Step -1
+                        Dim item As BravaVio.LicensedObject = GetLicensedObjects(value).Item(i)
+                        For j As Integer = 0 To GetLicensedObjects(licensingDataServerActivationRefresh).Count - 1
+                            Dim lo2 As BravaVio.LicensedObject = GetLicensedObjects(licensingDataServerActivationRefresh).Item(j)
                             If (UCase(GetLicensedObjectId(item)) = UCase(GetLicensedObjectId(lo2))) Then
                                 If (GetForceDisable(lo2)) Then
-                                    GetLicensedObjects(value).RemoveAt(i3)
-                                ElseIf ((GetLicensingMode2(licensingDataServerActivationRefresh) = BravaVio.LicensingMode.TimedACTUserLicense Or GetLicensingMode2(licensingDataServerActivationRefresh) = BravaVio.LicensingMode.PerpetualACTUserLicense) AndAlso
+                                    GetLicensedObjects(value).RemoveAt(i)
+                                ElseIf ((GetLicensingMode(licensingDataServerActivationRefresh) = BravaVio.LicensingMode.TimedACTUserLicense Or GetLicensingMode(licensingDataServerActivationRefresh) = BravaVio.LicensingMode.PerpetualACTUserLicense) AndAlso
                                 (Not UCase(Trim(CStr(GetDBName(item)))).Contains(UCase(Trim(CStr(GetDBName(lo2))))) And UCase(Trim(CStr(GetDBName(lo2)))).Contains(UCase(Trim(CStr(GetDBName(item))))))) Then
-                                    GetLicensedObjects(value).RemoveAt(i3)
+                                    GetLicensedObjects(value).RemoveAt(i)
                                 Else
                                     ' On an Id match that is neither disabled nor dropped, only
                                     ' the serial number is taken from the server. The other local
                                     ' fields stay as they are.
-                                    SetSerialNumber(GetLicensedObjects(value).Item(i3), GetSerialNumber(lo2))
+                                    SetSerialNumber(GetLicensedObjects(value).Item(i), GetSerialNumber(lo2))
                                     sc += 1
                                 End If
                             End If
@@ -373,41 +373,41 @@ Partial Public Class BravaVio
 
                     ' FINALLY - IF ANY LICENSED OBJECTS EXIST IN THE LOCAL LICENSING DATA THAT DO NOT ALSO
                     ' EXIST IN THE LICENSINGDATA RECEIVED FROM THE SERVER THEN REMOVE THEM
-                    Dim lonotinsdata As New List(Of BravaVio.LicensedObject)
+                    Dim objectsNotOnServer As New List(Of BravaVio.LicensedObject)
                     ' Local objects whose Id (case-insensitive) is absent from the server list are
                     ' collected first and removed by reference afterwards.
-                    For m3 As Integer = GetLicensedObjects(value).Count - 1 To 0 Step -1
-                        Dim item As BravaVio.LicensedObject = GetLicensedObjects(value).Item(m3)
+                    For m As Integer = GetLicensedObjects(value).Count - 1 To 0 Step -1
+                        Dim item As BravaVio.LicensedObject = GetLicensedObjects(value).Item(m)
                         Dim match As Boolean = False
-                        For n3 As Integer = 0 To GetLicensedObjects(licensingDataServerActivationRefresh).Count - 1
-                            Dim lo As BravaVio.LicensedObject = GetLicensedObjects(licensingDataServerActivationRefresh).Item(n3)
+                        For n As Integer = 0 To GetLicensedObjects(licensingDataServerActivationRefresh).Count - 1
+                            Dim lo As BravaVio.LicensedObject = GetLicensedObjects(licensingDataServerActivationRefresh).Item(n)
                             If (UCase(GetLicensedObjectId(item)) = UCase(GetLicensedObjectId(lo))) Then
                                 match = True
                             End If
                         Next
                         If (Not match) Then
-                            lonotinsdata.Add(item)
+                            objectsNotOnServer.Add(item)
                         End If
                     Next
 
-                    ' removing contents of lonotinsdata from the local licensed objects
-                    For m3 As Integer = 0 To lonotinsdata.Count - 1
+                    ' removing contents of objectsNotOnServer from the local licensed objects
+                    For m As Integer = 0 To objectsNotOnServer.Count - 1
                         If (UCase(GetMachineName()) = GetLocalizedText(268)) Then
-                            WriteEventLog("BravaVio", "S. Removed:" & GetLicensedObjectId(lonotinsdata.Item(m3)) & GetLocalizedText(570), EventLogEntryType.Information)
+                            WriteEventLog("BravaVio", "S. Removed:" & GetLicensedObjectId(objectsNotOnServer.Item(m)) & GetLocalizedText(570), EventLogEntryType.Information)
                         End If
-                        GetLicensedObjects(value).Remove(lonotinsdata.Item(m3))
+                        GetLicensedObjects(value).Remove(objectsNotOnServer.Item(m))
                     Next
 
 
                     ' now add the licensed objects from the server that are not yet in the local licensing data
-                    For j3 As Integer = 0 To GetLicensedObjects(licensingDataServerActivationRefresh).Count - 1
-                        Dim item As BravaVio.LicensedObject = GetLicensedObjects(licensingDataServerActivationRefresh).Item(j3)
+                    For j As Integer = 0 To GetLicensedObjects(licensingDataServerActivationRefresh).Count - 1
+                        Dim item As BravaVio.LicensedObject = GetLicensedObjects(licensingDataServerActivationRefresh).Item(j)
                         Dim match As Boolean = False
-                        For k3 As Integer = 0 To GetLicensedObjects(value).Count - 1
+                        For k As Integer = 0 To GetLicensedObjects(value).Count - 1
                             ' This match ignores case and surrounding spaces. Force-disabled
                             ' server objects are never added, and every new copy starts with
                             ' ForceDisable False.
-                            If (UCase(Trim(GetLicensedObjectId(GetLicensedObjects(value).Item(k3)))) = UCase(Trim(GetLicensedObjectId(item)))) Then
+                            If (UCase(Trim(GetLicensedObjectId(GetLicensedObjects(value).Item(k)))) = UCase(Trim(GetLicensedObjectId(item)))) Then
                                 match = True
                             End If
                         Next
@@ -417,7 +417,7 @@ Partial Public Class BravaVio
                                 ' and it is not disabled
                                 ' so add it
                                 Dim userdat As BravaVio.LicensedObjectList = GetLicensedObjects(value)
-                                userdat.Add(New BravaVio.LicensedObject(GetLicensedObjectType2(item), GetName(item), GetLicensedObjectId(item), GetDBName(item), GetMachineName(item), GetSerialNumber(item), False, GetLastVerificationDate(item)))
+                                userdat.Add(New BravaVio.LicensedObject(GetLicensedObjectType(item), GetName(item), GetLicensedObjectId(item), GetDBName(item), GetMachineName(item), GetSerialNumber(item), False, GetLastVerificationDate(item)))
                             End If
                         End If
                     Next
@@ -430,29 +430,29 @@ Partial Public Class BravaVio
                     GetLicensedObjects(value).Clear()
                 End If
 
-                licensenumbers = ""
-                licensenumbers2 = ""
+                serialKeys = ""
+                serials = ""
                 For i As Integer = 0 To GetLicensedObjects(value).Count - 1
                     ' Builds a comma list of distinct serials. The key is the upper-cased serial
-                    ' with localized fragments 616, 622 and 628 removed, and licensenumbers2 keeps
+                    ' with localized fragments 616, 622 and 628 removed, and serials keeps
                     ' the raw serial of the first occurrence. Contains is a substring test, so a
                     ' key already inside the list is skipped.
-                    If Not (licensenumbers.Contains(UCase(GetSerialNumber(GetLicensedObjects(value).Item(i)).Replace(GetLocalizedText(616), "").Replace(GetLocalizedText(622), "").Replace(GetLocalizedText(628), "")))) Then
-                        If (Trim(licensenumbers).Length > 0) Then
-                            licensenumbers &= ","
+                    If Not (serialKeys.Contains(UCase(GetSerialNumber(GetLicensedObjects(value).Item(i)).Replace(GetLocalizedText(616), "").Replace(GetLocalizedText(622), "").Replace(GetLocalizedText(628), "")))) Then
+                        If (Trim(serialKeys).Length > 0) Then
+                            serialKeys &= ","
                         End If
-                        licensenumbers &= UCase(GetSerialNumber(GetLicensedObjects(value).Item(i)).Replace(GetLocalizedText(616), "").Replace(GetLocalizedText(622), "").Replace(GetLocalizedText(628), ""))
+                        serialKeys &= UCase(GetSerialNumber(GetLicensedObjects(value).Item(i)).Replace(GetLocalizedText(616), "").Replace(GetLocalizedText(622), "").Replace(GetLocalizedText(628), ""))
 
-                        If (Trim(licensenumbers2).Length > 0) Then
-                            licensenumbers2 &= ","
+                        If (Trim(serials).Length > 0) Then
+                            serials &= ","
                         End If
-                        licensenumbers2 &= GetSerialNumber(GetLicensedObjects(value).Item(i))
+                        serials &= GetSerialNumber(GetLicensedObjects(value).Item(i))
                     End If
                 Next
                 ' Only a change in trimmed length counts as a different serial list. When it
                 ' changes, the number of licences is read again from the server for the new list.
-                If (Trim(licensenumbers2).Length <> Trim(GetSerial(value)).Length) Then
-                    SetSerial(value, licensenumbers2)
+                If (Trim(serials).Length <> Trim(GetSerial(value)).Length) Then
+                    SetSerial(value, serials)
                     ' ONLY NEED TO READ THIS FROM THE SERVER WHEN THE SERIALS ARE DIFFERENT - E.G. MODIFIED WITHIN THE SERVER
                     licensingDataServerActivationRefresh = GetServerLicensingData(GetSerial(value), GetLicensedProduct(value), False)
                     SetNumberOfLicenses(value, GetNumberOfLicenses(licensingDataServerActivationRefresh))
@@ -463,7 +463,7 @@ Partial Public Class BravaVio
 
                 ' Set only after the local save succeeds. A failed refresh leaves the time
                 ' unchanged, so the 5-second guard does not block a retry.
-                _expirationCache = GetCurrentOffsetTime() ' sets the time of latest refresh
+                _lastRefreshTime = GetCurrentOffsetTime() ' sets the time of latest refresh
 
             End If
 
@@ -477,9 +477,9 @@ Skip:
 
     <MethodImpl(MethodImplOptions.NoInlining)> _
     Public Function GetLicensingDataForSerial(ByVal Serial As String) As BravaVio.LicensingData
-        ' Uses ProductName2 rather than a product read from local data, and passes True where the
+        ' Uses _productName rather than a product read from local data, and passes True where the
         ' refresh path passes False.
-        Return GetServerLicensingData(Serial, ProductName2, True)
+        Return GetServerLicensingData(Serial, _productName, True)
     End Function
 
 End Class

@@ -147,7 +147,7 @@ Partial Public Class BravaVio
         DirectCast(data, BravaVio.LicensingData).LicenseExpirationOverride = value
     End Sub
 
-    Friend Shared Function GetLicensingMode2(ByVal data As Object) As BravaVio.LicensingMode
+    Friend Shared Function GetLicensingMode(ByVal data As Object) As BravaVio.LicensingMode
         Return DirectCast(data, BravaVio.LicensingData).LicensingMode
     End Function
 
@@ -183,7 +183,7 @@ Partial Public Class BravaVio
         DirectCast(item, BravaVio.LicensedObject).SerialNumber = value
     End Sub
 
-    Friend Shared Function GetLicensedObjectType2(ByVal item As Object) As BravaVio.LicensedObjectType
+    Friend Shared Function GetLicensedObjectType(ByVal item As Object) As BravaVio.LicensedObjectType
         Return DirectCast(item, BravaVio.LicensedObject).Type
     End Function
 

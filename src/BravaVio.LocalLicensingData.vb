@@ -27,7 +27,7 @@ Partial Public Class BravaVio
 
             Select Case _licensingMode
                 Case LicensingMode.PerpetualACTUserLicense, LicensingMode.TimedACTUserLicense, LicensingMode.TimedDBLicense
-                    Dim TblName As String = GetLocalizedText(3568) & GetRegistryName(ProductName2)
+                    Dim TblName As String = GetLocalizedText(3568) & GetRegistryName(_productName)
                     Dim MachineNames As New List(Of String)
                     Dim QueryMachineName As String = TblName
 
@@ -177,13 +177,13 @@ Partial Public Class BravaVio
                     SetAllowTrial(ld, AllowFallback)
                     SetInstallDate(ld, GetCurrentOffsetTime())
                     SetTrialDuration(ld, TrialPeriod)
-                    SetLicensedProduct(ld, ProductName2)
+                    SetLicensedProduct(ld, _productName)
 
                     If New StackFrame(1).GetMethod().Name.ToString().ToUpper() <> GetLocalizedText(5254) Then
-                        SetLocalLicensingData(ld, GetLicensingMode2(ld))
+                        SetLocalLicensingData(ld, GetLicensingMode(ld))
                     End If
 
-                    Select Case GetLicensingMode2(ld)
+                    Select Case GetLicensingMode(ld)
                         Case LicensingMode.PerpetualMachineSerial
                             EncryptedData = ReadRegistryString(Microsoft.Win32.RegistryHive.LocalMachine, RegKeyName, GetLocalizedText(4950))
                         Case LicensingMode.PerpetualWindowsUserSerial
@@ -213,7 +213,7 @@ Partial Public Class BravaVio
                 SetAllowTrial(ld, AllowFallback)
                 SetInstallDate(ld, GetCurrentOffsetTime())
                 SetTrialDuration(ld, TrialPeriod)
-                SetLicensedProduct(ld, ProductName2)
+                SetLicensedProduct(ld, _productName)
                 SetLicensingMode(ld, currentMode)
 
                 If New StackFrame(1).GetMethod().Name.ToString().ToUpper() <> GetLocalizedText(5254) Then SetLocalLicensingData(ld, LicensingMode.Unknown)
@@ -232,7 +232,7 @@ Partial Public Class BravaVio
     End Function
 
     Private Function GetEncodedRegistryName() As String
-        Return Convert.ToBase64String(Encoding.UTF8.GetBytes(GetRegistryName(ProductName2))).Replace(GetLocalizedText(5408), "")
+        Return Convert.ToBase64String(Encoding.UTF8.GetBytes(GetRegistryName(_productName))).Replace(GetLocalizedText(5408), "")
     End Function
 
 
@@ -250,7 +250,7 @@ Partial Public Class BravaVio
             regHive = RegistryHive.CurrentUser
 
             'Define old and new key names
-            RegKeyNameOld = GetLocalizedText(5414) & GetRegistryName(ProductName2)
+            RegKeyNameOld = GetLocalizedText(5414) & GetRegistryName(_productName)
             RegKeyNameNew = GetLocalizedText(4872) & GetEncodedRegistryName()
 
             Select Case _licensingMode
@@ -309,7 +309,7 @@ Partial Public Class BravaVio
         HKey = Nothing
         data = ""
 
-        RegKeyNameOld = GetLocalizedText(5414) & GetRegistryName(ProductName2)
+        RegKeyNameOld = GetLocalizedText(5414) & GetRegistryName(_productName)
         HKey = Key.OpenSubKey((RegKeyNameOld))
 
         If HKey IsNot Nothing Then
@@ -339,7 +339,7 @@ Partial Public Class BravaVio
     Private Function OldRegKeyExists(Key As RegistryKey) As Boolean
         Dim HKey As RegistryKey
 
-        HKey = Key.OpenSubKey(GetLocalizedText(5414) & GetRegistryName(ProductName2))
+        HKey = Key.OpenSubKey(GetLocalizedText(5414) & GetRegistryName(_productName))
 
         'Check if they key does not exist
         If HKey Is Nothing Then

@@ -137,9 +137,9 @@ Partial Public Class BravaVio
 
         If IsOnline() Then
             currentDate = GetCurrentOffsetTime()
-            ' Until _expirationOverrideValue is set it holds the default value with zero ticks, so
+            ' Until _lastTokenRefreshTime is set it holds the default value with zero ticks, so
             ' the elapsed time is the whole current tick count and the refresh always runs.
-            elapsedTime = TimeSpan.FromTicks(currentDate.Ticks - _expirationOverrideValue.Ticks)
+            elapsedTime = TimeSpan.FromTicks(currentDate.Ticks - _lastTokenRefreshTime.Ticks)
             ' Twenty minutes is 12,000,000,000 ticks of 100 ns each.
             If elapsedTime.TotalMinutes >= 20 Then
                 serviceInstance = New BravaVioWS.BravaVioWS()
@@ -148,9 +148,9 @@ Partial Public Class BravaVio
                 ' hand-built SOAP login.
                 If Len(Trim(_accessToken)) = 0 Then
                     Try
-                        ' The credential is the MD5 hash of ProductName2 followed by
+                        ' The credential is the MD5 hash of _productName followed by
                         ' _clientSecret, so swapping the order gives a different hash.
-                        _accessToken = CStr(CallLogin(serviceInstance, ComputeMd5Hash(ProductName2 & _clientSecret)))
+                        _accessToken = CStr(CallLogin(serviceInstance, ComputeMd5Hash(_productName & _clientSecret)))
                     Catch ex As Exception
                         Call RefreshTokenManual()
                     End Try
@@ -158,7 +158,7 @@ Partial Public Class BravaVio
                 ' A rejected refresh is answered with a fresh login, using the same fallback.
                 If Not CallRefreshToken(serviceInstance, _accessToken) Then
                     Try
-                        _accessToken = CStr(CallLogin(serviceInstance, ComputeMd5Hash(ProductName2 & _clientSecret)))
+                        _accessToken = CStr(CallLogin(serviceInstance, ComputeMd5Hash(_productName & _clientSecret)))
                     Catch ex As Exception
                         Call RefreshTokenManual()
                     End Try
@@ -180,7 +180,7 @@ Partial Public Class BravaVio
             soapRequest &= GetLocalizedText(1196)
             soapRequest &= GetLocalizedText(1542)
             soapRequest &= GetLocalizedText(8518)
-            soapRequest = CStr(soapRequest & GetLocalizedText(8646) & ComputeMd5Hash(ProductName2 & _clientSecret) & GetLocalizedText(8684))
+            soapRequest = CStr(soapRequest & GetLocalizedText(8646) & ComputeMd5Hash(_productName & _clientSecret) & GetLocalizedText(8684))
             soapRequest &= GetLocalizedText(8722)
             soapRequest &= GetLocalizedText(2118)
             soapRequest &= GetLocalizedText(2152)

@@ -77,7 +77,7 @@ Partial Public Class BravaVio
             Return False
         End If
 
-        Dim objerc As New BravaVioWS.BravaVioWS
+        Dim service As New BravaVioWS.BravaVioWS
         ' Refresh the token before _accessToken is passed to the service.
         RefreshToken()
 
@@ -87,12 +87,12 @@ Partial Public Class BravaVio
             ' scalar result instead.
             If (LicenseData.LicensingMode = BravaVio.LicensingMode.TimedACTUserLicense Or LicenseData.LicensingMode = BravaVio.LicensingMode.PerpetualACTUserLicense Or LicenseData.LicensingMode = BravaVio.LicensingMode.TimedDBLicense) AndAlso FrameworkStore.CommonUtilities.DatabaseServer IsNot Nothing Then
                 Dim dbName As String = CStr(CallByName(FrameworkStore.CommonUtilities.DatabaseServer, GetLocalizedText(874), CallType.Get))
-                Dim strBRUTE As String = ""
+                Dim actualDBName As String = ""
                 Try
                     Dim cn As New SqlClient.SqlConnection(CStr(GetConnectionString(FrameworkStore.CommonUtilities.DatabaseServer)))
                     cn.Open()
                     Try
-                        strBRUTE = CStr(New SqlClient.SqlCommand(GetLocalizedText(908), cn).ExecuteScalar)
+                        actualDBName = CStr(New SqlClient.SqlCommand(GetLocalizedText(908), cn).ExecuteScalar)
                     Catch ex As Exception
                     End Try
                     cn.Close()
@@ -100,10 +100,10 @@ Partial Public Class BravaVio
                 End Try
                 ' If the connection or query failed or returned blank text, DBName values stay as
                 ' sent.
-                If strBRUTE.Trim.Length > 0 Then
+                If actualDBName.Trim.Length > 0 Then
                     For gm As Integer = 0 To LicenseData.LicensedObjects.Count - 1
                         If LicenseData.LicensedObjects(gm).DBName.ToUpper = dbName.ToUpper Then
-                            LicenseData.LicensedObjects(gm).DBName = strBRUTE
+                            LicenseData.LicensedObjects(gm).DBName = actualDBName
                         End If
                     Next
                 End If
@@ -122,42 +122,42 @@ Partial Public Class BravaVio
         Catch ex As Exception
         End Try
 
-        Dim xml_String As String = objerc.UpdateLicensingData(SerializeObjectXML(LicenseData), GetLicensedObject(), GetLocalizedText(1102), _accessToken)
+        Dim responseXml As String = service.UpdateLicensingData(SerializeObjectXML(LicenseData), GetLicensedObject(), GetLocalizedText(1102), _accessToken)
 
-        Dim xmlObj As BravaVio.WebServiceResponse = Nothing
+        Dim response As BravaVio.WebServiceResponse = Nothing
         Try
             ' If the reply can't be deserialized, the same data goes through
             ' UpdateLicensingDataManual and its response decides the outcome.
-            xmlObj = CType(New XmlSerializer(GetType(BravaVio.WebServiceResponse)).Deserialize(StringToStream(xml_String)), BravaVio.WebServiceResponse)
+            response = CType(New XmlSerializer(GetType(BravaVio.WebServiceResponse)).Deserialize(StringToStream(responseXml)), BravaVio.WebServiceResponse)
         Catch ex As Exception
-            xmlObj = UpdateLicensingDataManual(SerializeObjectXML(LicenseData), GetLocalizedText(1102))
+            response = UpdateLicensingDataManual(SerializeObjectXML(LicenseData), GetLocalizedText(1102))
         End Try
 
         ' On failure nothing is written locally.
-        If Not xmlObj.Success Then
+        If Not response.Success Then
             Return False
         End If
 
-        Dim newserial = GetLicensingDataForSerial(LicenseData.Serial)
-        newserial.AllowTrial = AllowTrial
-        newserial.TrialDuration = TrialDuration
+        Dim newData = GetLicensingDataForSerial(LicenseData.Serial)
+        newData.AllowTrial = AllowTrial
+        newData.TrialDuration = TrialDuration
         ' Install date order is the value already held, then the locally stored date, then the
         ' current offset time. A filled-in date is sent back to the service.
-        If IsDateEmpty(newserial.InstallDate) Then
-            Dim NewLic = GetLocalLicensingData(BravaVio.LicensingMode.Unknown)
-            If IsDateEmpty(NewLic.InstallDate) Then
-                newserial.InstallDate = GetCurrentOffsetTime()
+        If IsDateEmpty(newData.InstallDate) Then
+            Dim localData = GetLocalLicensingData(BravaVio.LicensingMode.Unknown)
+            If IsDateEmpty(localData.InstallDate) Then
+                newData.InstallDate = GetCurrentOffsetTime()
             Else
-                newserial.InstallDate = NewLic.InstallDate
+                newData.InstallDate = localData.InstallDate
             End If
             Try
-                objerc.UpdateLicensingData(SerializeObjectXML(newserial), GetLicensedObject(), GetLocalizedText(1102), _accessToken)
+                service.UpdateLicensingData(SerializeObjectXML(newData), GetLicensedObject(), GetLocalizedText(1102), _accessToken)
             Catch ex As Exception
-                UpdateLicensingDataManual(SerializeObjectXML(newserial), GetLocalizedText(1102))
+                UpdateLicensingDataManual(SerializeObjectXML(newData), GetLocalizedText(1102))
             End Try
         End If
         'write the data to local file
-        SetLocalLicensingData(newserial, BravaVio.LicensingMode.Unknown)
+        SetLocalLicensingData(newData, BravaVio.LicensingMode.Unknown)
 
         Return True
     End Function
@@ -172,45 +172,45 @@ Partial Public Class BravaVio
         End If
 
         Try
-            Dim GData = GetServerLicensingData(Serial, ProductName2, False)
+            Dim serverData = GetServerLicensingData(Serial, _productName, False)
             'remove the local entry
-            Dim RemoveLic As New List(Of BravaVio.LicensedObject)
+            Dim objectsToRemove As New List(Of BravaVio.LicensedObject)
             ' Matches are collected first and removed afterwards, so the index loop never runs
             ' over a list that is shrinking.
-            For i = 0 To GData.LicensedObjects.Count - 1
-                If GData.LicensedObjects(i).ID = Me.GetLicensedObject Then
-                    RemoveLic.Add(GData.LicensedObjects(i))
+            For i = 0 To serverData.LicensedObjects.Count - 1
+                If serverData.LicensedObjects(i).ID = Me.GetLicensedObject Then
+                    objectsToRemove.Add(serverData.LicensedObjects(i))
                 End If
             Next
             ' If no entry matches this licensed object, no service call is made and the method
             ' returns True.
-            If RemoveLic.Count > 0 Then
-                For i = 0 To RemoveLic.Count - 1
-                    GData.LicensedObjects.Remove(RemoveLic(i))
+            If objectsToRemove.Count > 0 Then
+                For i = 0 To objectsToRemove.Count - 1
+                    serverData.LicensedObjects.Remove(objectsToRemove(i))
                 Next
-                Dim fws As New BravaVioWS.BravaVioWS
+                Dim service As New BravaVioWS.BravaVioWS
                 RefreshToken()
-                Dim xml_str As String = fws.UpdateLicensingData(SerializeObjectXML(GData), Me.GetLicensedObject, GetLocalizedText(1102), _accessToken)
-                Dim serializedEntity As BravaVio.WebServiceResponse = Nothing
+                Dim responseXml As String = service.UpdateLicensingData(SerializeObjectXML(serverData), Me.GetLicensedObject, GetLocalizedText(1102), _accessToken)
+                Dim response As BravaVio.WebServiceResponse = Nothing
                 Try
-                    serializedEntity = CType(New XmlSerializer(GetType(BravaVio.WebServiceResponse)).Deserialize(StringToStream(xml_str)), BravaVio.WebServiceResponse)
+                    response = CType(New XmlSerializer(GetType(BravaVio.WebServiceResponse)).Deserialize(StringToStream(responseXml)), BravaVio.WebServiceResponse)
                 Catch ex As Exception
-                    serializedEntity = UpdateLicensingDataManual(SerializeObjectXML(GData), GetLocalizedText(1102))
+                    response = UpdateLicensingDataManual(SerializeObjectXML(serverData), GetLocalizedText(1102))
                 End Try
-                If serializedEntity.Success Then
-                    Dim NewData = GetLicensingDataForSerial(GData.Serial)
+                If response.Success Then
+                    Dim NewData = GetLicensingDataForSerial(serverData.Serial)
                     NewData.AllowTrial = Me.AllowTrial
                     NewData.TrialDuration = Me.TrialDuration
                     ' Same install-date order as in RegisterSerial.
                     If IsDateEmpty(NewData.InstallDate) Then
-                        Dim LData = GetLocalLicensingData(BravaVio.LicensingMode.Unknown)
-                        If IsDateEmpty(LData.InstallDate) Then
+                        Dim localData = GetLocalLicensingData(BravaVio.LicensingMode.Unknown)
+                        If IsDateEmpty(localData.InstallDate) Then
                             NewData.InstallDate = GetCurrentOffsetTime()
                         Else
-                            NewData.InstallDate = LData.InstallDate
+                            NewData.InstallDate = localData.InstallDate
                         End If
                         Try
-                            fws.UpdateLicensingData(SerializeObjectXML(NewData), Me.GetLicensedObject, GetLocalizedText(1102), _accessToken)
+                            service.UpdateLicensingData(SerializeObjectXML(NewData), Me.GetLicensedObject, GetLocalizedText(1102), _accessToken)
                         Catch ex As Exception
                             UpdateLicensingDataManual(SerializeObjectXML(NewData), GetLocalizedText(1102))
                         End Try

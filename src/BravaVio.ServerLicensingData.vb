@@ -10,18 +10,18 @@ Partial Public Class BravaVio
     Private Sub SetLocalLicensingData(ByVal LicenseData As LicensingData, Optional ByVal ModeOverride As LicensingMode = LicensingMode.Unknown)
 
         Dim strRegPath As String
-        Dim strOriginatingLicenseDetails As String
+        Dim callerName As String
 
         strRegPath = GetLocalizedText(4872) & GetEncodedRegistryName()
 
-        strOriginatingLicenseDetails = ""
+        callerName = ""
 
         Try
 
             ' StackFrame(1) is the caller of this method, and NoInlining keeps that frame from
             ' being merged away. If the lookup fails, the name stays empty, which counts as any
             ' other caller below.
-            strOriginatingLicenseDetails = New Diagnostics.StackFrame(1).GetMethod().Name
+            callerName = New Diagnostics.StackFrame(1).GetMethod().Name
 
         Catch ex As Exception
         End Try
@@ -30,27 +30,27 @@ Partial Public Class BravaVio
             WriteEventLog("BravaVio", GetLocalizedText(5532) & SerializeObjectXML(LicenseData), EventLogEntryType.Information)
         End If
 
-        Dim s1 As LicensingData
-        Dim y1 As LicensingData
+        Dim storedData As LicensingData
+        Dim incomingData As LicensingData
 
-        ' Read before anything is written, so s1 holds the previously stored data. y1 keeps the
-        ' incoming data as it was before any merge, for the warning log.
-        s1 = GetLocalLicensingData(LicensingMode.Unknown)
-        y1 = LicenseData
+        ' Read before anything is written, so storedData holds the previously stored data.
+        ' incomingData keeps the incoming data as it was before any merge, for the warning log.
+        storedData = GetLocalLicensingData(LicensingMode.Unknown)
+        incomingData = LicenseData
 
         ' Callers other than the one named by this text, in the two ACT user modes, have the
         ' incoming data merged with the stored data before it is saved.
-        If UCase(strOriginatingLicenseDetails) <> GetLocalizedText(5602) Then
+        If UCase(callerName) <> GetLocalizedText(5602) Then
             If Mode = LicensingMode.PerpetualACTUserLicense Or Mode = LicensingMode.TimedACTUserLicense Then
-                LicenseData = CombineLicensingData(New LicensingData() {LicenseData, s1})
+                LicenseData = CombineLicensingData(New LicensingData() {LicenseData, storedData})
             End If
         End If
 
         ' A stored serial is about to be overwritten by data without one. This is only logged, and
         ' the write still goes ahead.
-        If Len(Trim(CStr(s1.Serial))) > 0 And Len(Trim(CStr(LicenseData.Serial))) = 0 Then
+        If Len(Trim(CStr(storedData.Serial))) > 0 And Len(Trim(CStr(LicenseData.Serial))) = 0 Then
             Try
-                WriteEventLog("BravaVio", GetLocalizedText(5646) & s1.Serial & GetLocalizedText(5710) & SerializeObjectXML(s1) & GetLocalizedText(5888) & SerializeObjectXML(y1) & GetLocalizedText(5916) & SerializeObjectXML(LicenseData), EventLogEntryType.Warning)
+                WriteEventLog("BravaVio", GetLocalizedText(5646) & storedData.Serial & GetLocalizedText(5710) & SerializeObjectXML(storedData) & GetLocalizedText(5888) & SerializeObjectXML(incomingData) & GetLocalizedText(5916) & SerializeObjectXML(LicenseData), EventLogEntryType.Warning)
             Catch ex As Exception
             End Try
         End If
@@ -106,8 +106,8 @@ Partial Public Class BravaVio
         Dim strLic As String
 
         Dim objWS As BravaVioWS.BravaVioWS
-        Dim strCPUID As String
-        Dim W0 As WebServiceResponse
+        Dim tokenSuffix As String
+        Dim serviceResponse As WebServiceResponse
 
         Dim res As LicensingData = Nothing
 
@@ -132,36 +132,36 @@ Partial Public Class BravaVio
 
                     RefreshToken()
 
-                    strCPUID = ""
+                    tokenSuffix = ""
 
                     Try
 
                         If Not ActUser Is Nothing Then
                             If CBool(CallByName(ActUser, GetLocalizedText(3544), CallType.Get)) Then
-                                strCPUID = GetLocalizedText(3874) & GetMasterDBName() & GetLocalizedText(3880)
+                                tokenSuffix = GetLocalizedText(3874) & GetMasterDBName() & GetLocalizedText(3880)
                             End If
                         End If
                     Catch ex As Exception
                     End Try
 
                     ' Clears the suffix so the access token is sent on its own.
-                    If ReturnAllLicensedObjects Then strCPUID = ""
+                    If ReturnAllLicensedObjects Then tokenSuffix = ""
                     Try
 
-                        strLic = objWS.GetLicense(Serial, LicensedProduct, GetLocalizedText(1102), _accessToken & strCPUID)
+                        strLic = objWS.GetLicense(Serial, LicensedProduct, GetLocalizedText(1102), _accessToken & tokenSuffix)
 
                         ' The reply is either a WebServiceResponse carrying an error message or
                         ' LicensingData. Anything else leaves res as Nothing.
                         If strLic.Contains(GetLocalizedText(2708)) Then
 
-                            Dim S As New System.Xml.Serialization.XmlSerializer(GetType(WebServiceResponse))
-                            W0 = S.Deserialize(StringToStream(strLic))
+                            Dim serializer As New System.Xml.Serialization.XmlSerializer(GetType(WebServiceResponse))
+                            serviceResponse = serializer.Deserialize(StringToStream(strLic))
 
-                            If Len(Trim(W0.ErrorMessage)) > 0 Then
+                            If Len(Trim(serviceResponse.ErrorMessage)) > 0 Then
                                 ' Thrown inside the inner Try, so a service error message also
                                 ' leads to the manual retrieval below instead of reaching the
                                 ' caller.
-                                Throw New Exception(GetLocalizedText(2748) & Serial & GetLocalizedText(2892) & W0.ErrorMessage)
+                                Throw New Exception(GetLocalizedText(2748) & Serial & GetLocalizedText(2892) & serviceResponse.ErrorMessage)
                             End If
 
                         ElseIf strLic.Contains(GetLocalizedText(6026)) Then
@@ -245,7 +245,7 @@ Partial Public Class BravaVio
 
                     Try
 
-                        strLic = objWS.GetActiveLicenses(strCPUID, strDBName, ProductName2, GetLocalizedText(1102), _accessToken)
+                        strLic = objWS.GetActiveLicenses(strCPUID, strDBName, _productName, GetLocalizedText(1102), _accessToken)
 
                         If strLic.Contains(GetLocalizedText(6026)) Then
 

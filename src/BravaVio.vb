@@ -15,7 +15,7 @@ Imports System.Security.Cryptography.X509Certificates
 Partial Public Class BravaVio
 
 
-    Private ProductName2 As String = ""
+    Private _productName As String = ""
 
     Private _licensingMode As LicensingMode = LicensingMode.PerpetualMachineSerial
 
@@ -36,9 +36,9 @@ Partial Public Class BravaVio
 
     Private _accessToken As String = ""
 
-    Private _expirationOverrideValue As DateTimeOffset = DateTimeOffset.MinValue
+    Private _lastTokenRefreshTime As DateTimeOffset = DateTimeOffset.MinValue
 
-    Private _expirationCache As DateTimeOffset = DateTimeOffset.MinValue
+    Private _lastRefreshTime As DateTimeOffset = DateTimeOffset.MinValue
 
     Private _clientSecret As String = ""
 
@@ -52,7 +52,7 @@ Partial Public Class BravaVio
     Private _fallbackObjectId As String = ""
 
 
-    Private Function TrustAllCertificateCallback(ByVal sender As Object, ByVal cert As X509Certificate, ByVal chain As X509Chain, ByVal errors As SslPolicyErrors) As Boolean
+    Private Function ValidateServerCertificate(ByVal sender As Object, ByVal cert As X509Certificate, ByVal chain As X509Chain, ByVal errors As SslPolicyErrors) As Boolean
 
         ' The callback accepts a certificate only when SslPolicyErrors reports no errors, so any
         ' chain, name or availability error still rejects it.
@@ -101,13 +101,13 @@ Partial Public Class BravaVio
         Try
 
             ServicePointManager.CheckCertificateRevocationList = False
-            ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf TrustAllCertificateCallback)
+            ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
 
         Catch ex As Exception
 
         End Try
 
-        Me.ProductName2 = ProductName
+        Me._productName = ProductName
         Me._licensingMode = Mode
         Me.ActUser = Framework
         ' This is a shared store, so the instance constructed last decides the value. The
@@ -148,13 +148,13 @@ Partial Public Class BravaVio
         Try
 
             ServicePointManager.CheckCertificateRevocationList = False
-            ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf TrustAllCertificateCallback)
+            ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
 
         Catch ex As Exception
 
         End Try
 
-        Me.ProductName2 = ProductName
+        Me._productName = ProductName
         Me._licensingMode = Mode
         Me._licenseSpan = LicenseDuration
         Me.AllowFallback = AllowTrial
@@ -190,13 +190,13 @@ Partial Public Class BravaVio
         Try
 
             ServicePointManager.CheckCertificateRevocationList = False
-            ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf TrustAllCertificateCallback)
+            ServicePointManager.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(AddressOf ValidateServerCertificate)
 
         Catch ex As Exception
 
         End Try
 
-        Me.ProductName2 = ProductName
+        Me._productName = ProductName
         Me._licensingMode = Mode
         Me._licenseSpan = LicenseDuration
         Me.ActUser = Framework
@@ -220,10 +220,10 @@ Partial Public Class BravaVio
 
     Public Property ProductName As String
         Get
-            Return ProductName2
+            Return _productName
         End Get
         Set(value As String)
-            ProductName2 = value
+            _productName = value
         End Set
     End Property
 

@@ -28,7 +28,6 @@ Partial Module CommonUtilities
 #Region "RunOnlyOne Members"
     Private Declare Auto Function WNetGetUniversalName Lib "mpr.dll" (<MarshalAs(UnmanagedType.LPTStr)> ByVal lpLocalPath As String, ByVal dwInfoLevel As UniversalNameInfoLevel, ByVal lpBuffer As IntPtr, ByRef lpBufferSize As Integer) As Integer
     Private Declare Function InternetGetConnectedState Lib "wininet.dll" (ByRef lpdwFlags As Integer, ByVal dwReserved As Integer) As Boolean
-    Private Const STR_UNIVERSAL_NAME As Integer = 2
     Private Const NO_ERROR As Integer = 0
     Private Const ERROR_MORE_DATA As Integer = 234
 #End Region
@@ -1143,7 +1142,7 @@ Partial Module CommonUtilities
         RemainingPath = ""
         BufferSize = 1024
         Buffer = Marshal.AllocHGlobal(BufferSize)
-        ReturnCode = WNetGetUniversalName(Path, STR_UNIVERSAL_NAME, Buffer, BufferSize)
+        ReturnCode = WNetGetUniversalName(Path, UniversalNameInfoLevel.RemoteName, Buffer, BufferSize)
         ' When the buffer is too small, the API returns ERROR_MORE_DATA and writes the needed
         ' size into BufferSize, so the retry allocates exactly that size. At most four retries
         ' run, because Attempts counts 1 to 4 before the test fails.
@@ -1151,7 +1150,7 @@ Partial Module CommonUtilities
             Attempts += 1
             Marshal.FreeHGlobal(Buffer)
             Buffer = Marshal.AllocHGlobal(BufferSize)
-            ReturnCode = WNetGetUniversalName(Path, STR_UNIVERSAL_NAME, Buffer, BufferSize)
+            ReturnCode = WNetGetUniversalName(Path, UniversalNameInfoLevel.RemoteName, Buffer, BufferSize)
         End While
         If ReturnCode = NO_ERROR Then
             'Successful completion. Examine the buffer for the 
@@ -1187,16 +1186,16 @@ Partial Module CommonUtilities
     ''' <returns>A database name from the PAD file</returns>
     ''' <remarks></remarks>
     Friend Function GetDatabaseNameFromPad(ByVal PADPath As String) As String
-        Dim MediaCName As String
-        MediaCName = File.ReadAllText(PADPath)
+        Dim PadData As String
+        PadData = File.ReadAllText(PADPath)
         Dim At As Integer
-        Dim FMediaCName As String
-        Dim EndNetBIOS As Integer
-        At = InStr(MediaCName, "DBPath=\\")
-        FMediaCName = Mid(MediaCName, At + 9, Len(MediaCName))
+        Dim DBPathData As String
+        Dim EndDBPath As Integer
+        At = InStr(PadData, "DBPath=\\")
+        DBPathData = Mid(PadData, At + 9, Len(PadData))
         ' The value ends at the next carriage return, which must follow it in the file.
-        EndNetBIOS = InStr(FMediaCName, vbCr)
-        Return Mid(FMediaCName, 1, EndNetBIOS - 1)
+        EndDBPath = InStr(DBPathData, vbCr)
+        Return Mid(DBPathData, 1, EndDBPath - 1)
     End Function
 
     Friend Function Base64Encode(ByVal Input As String) As String

@@ -6,7 +6,7 @@ Namespace Resources
 
     Friend Class StringTable
 
-        Friend Shared Function ol99ukmDA(ByVal e As Integer) As String
+        Friend Shared Function GetString(ByVal e As Integer) As String
             Return ""
         End Function
 
