@@ -26,7 +26,6 @@ Partial Public Class BravaVio
                         seen.Add(serials(serialIndex).Replace(CStr(GetLocalizedText(616)), "").Replace(CStr(GetLocalizedText(622)), "").Replace(CStr(GetLocalizedText(628)), "").ToUpper())
                     End If
                 Next
-                seen = Nothing
             Else
                 serials.Add(current.Serial)
             End If
@@ -87,7 +86,7 @@ Partial Public Class BravaVio
                 For combinedIndex As Integer = 0 To combined.LicensedObjects.Count - 1
                     ' Objects match by ID, ignoring case; the first record holding an ID keeps its
                     ' entry.
-                    If String.Compare(current.LicensedObjects(objectIndex).ID.ToString().ToUpper(), combined.LicensedObjects(combinedIndex).ID.ToString().ToUpper(), True) = 0 Then
+                    If String.Compare(current.LicensedObjects(objectIndex).ID.ToUpper(), combined.LicensedObjects(combinedIndex).ID.ToUpper(), True) = 0 Then
                         found = True
                         Exit For
                     End If

@@ -44,7 +44,7 @@ Partial Public Class BravaVio
 
         Try
 
-            Dim cn As New SqlConnection(CStr(GetConnectionString(ActUser)))
+            Dim cn As New SqlConnection(GetConnectionString(ActUser))
             cn.Open()
 
             Select Case _licensingMode
@@ -73,9 +73,6 @@ Partial Public Class BravaVio
                             Next
                         End If
 
-                        Dim tmp As String = ""
-
-                        Dim serials As String = ""
                         ' The install date starts at now, so only earlier record dates replace it.
                         ' With no rows, the merged license is stamped with the current time.
                         Dim installDate As DateTimeOffset = DateTimeOffset.Now
@@ -86,15 +83,10 @@ Partial Public Class BravaVio
                         Dim sdl As List(Of String)
 
                         Dim li As LicensingData
-                        Dim l As List(Of LicensingData) = New List(Of LicensingData)
                         Dim lo As List(Of LicensedObject) = New List(Of LicensedObject)
                         Dim d As Dictionary(Of String, LicensedObject) = New Dictionary(Of String, LicensedObject)
                         Dim objcnt As Integer = 0
                         Dim LicProds As List(Of String) = New List(Of String)
-
-                        Dim TS, TSTotal As TimeSpan
-                        TS = TimeSpan.FromTicks(0)
-                        TSTotal = TimeSpan.FromTicks(0)
 
                         ' MaxValue means no expiry was found. It is checked below before
                         ' LicenseExpiration is set.
@@ -109,13 +101,10 @@ Partial Public Class BravaVio
                         Dim ctr2 As Integer
                         Dim ctr4 As Integer
                         Dim ctr5 As Integer
-                        Dim dt1, dt2, dt3, dt4 As DateTime
 
                         Dim ctr3 As Integer
                         'next, check current product features
                         For ctr3 = 0 To al.Count - 1
-
-                            dt1 = Now
 
                             ' Any record that fails to decrypt or deserialize ends in the catch
                             ' below, and the method then returns an empty string for the whole
@@ -132,11 +121,6 @@ Partial Public Class BravaVio
                                     End If
                                 End If
                             End If
-
-                            dt2 = Now
-                            TS = TS.Add(TimeSpan.FromTicks(dt2.Ticks - dt1.Ticks))
-
-                            dt3 = Now
 
                             sdl = New List(Of String)
 
@@ -163,17 +147,10 @@ Partial Public Class BravaVio
 
                                         ' Serials are compared uppercased, with "-", " " and "_"
                                         ' removed, so "ab-12", "AB 12" and "AB_12" count as one
-                                        ' serial. The first spelling seen is the one kept in
-                                        ' serials.
+                                        ' serial.
                                         If LicProds.IndexOf(UCase(sdl(ctr5).Replace("-", "").Replace(" ", "").Replace("_", ""))) < 0 Then
 
-                                            If Len(Trim(serials)) > 0 Then
-                                                serials &= ";"
-                                            End If
-                                            serials &= sdl(ctr5)
-
                                             LicProds.Add(UCase(sdl(ctr5).Replace("-", "").Replace(" ", "").Replace("_", "")))
-                                            l.Add(licd)
 
                                             If ctr5 = 0 Then
                                                 ' The count of a record is added only when its first
@@ -185,7 +162,6 @@ Partial Public Class BravaVio
 
                                             If licd.InstallDate.Ticks < installDate.Ticks Then
                                                 installDate = licd.InstallDate
-                                                tmp = licd.Serial
                                             End If
 
                                             If licd.LastVerificationDate.Ticks > lastVerification.Ticks Then
@@ -194,7 +170,7 @@ Partial Public Class BravaVio
 
                                             For ctr2 = 0 To licd.LicensedObjects.Count - 1
 
-                                                If Len(Trim(licd.LicensedObjects(ctr2).SerialNumber.ToString)) = 0 Then
+                                                If Len(Trim(licd.LicensedObjects(ctr2).SerialNumber)) = 0 Then
                                                     ' An object with a blank serial takes its record's
                                                     ' whole Serial, which may itself be a ";" list. That
                                                     ' list is split again below.
@@ -226,7 +202,6 @@ Partial Public Class BravaVio
                                 ' verification dates. It adds no count and no objects.
                                 If licd.InstallDate.Ticks < installDate.Ticks Then
                                     installDate = licd.InstallDate
-                                    tmp = licd.Serial
                                 End If
 
                                 If licd.LastVerificationDate.Ticks > lastVerification.Ticks Then
@@ -234,9 +209,6 @@ Partial Public Class BravaVio
                                 End If
 
                             End If
-
-                            dt4 = Now
-                            TSTotal = TSTotal.Add(TimeSpan.FromTicks(dt4.Ticks - dt3.Ticks))
 
                         Next
 
@@ -276,7 +248,7 @@ Partial Public Class BravaVio
                             Else
                                 ' A serial without ";" is wrapped so that the loop below treats
                                 ' both cases the same way.
-                                objectSerials = New String() {CStr(lo(ctr7).SerialNumber)}
+                                objectSerials = New String() {lo(ctr7).SerialNumber}
                             End If
 
 

@@ -148,7 +148,7 @@ Partial Public Class BravaVio
                     ' DBName is replaced only if it is a known database, differs from the live
                     ' name ignoring case, and the live name is not blank. Any failure above leaves
                     ' ActualServerName empty, so the name is then kept.
-                    If CommonUtilities.IsKnownDatabase(CommonUtilities.GStr(TheObject.DBName)) AndAlso CommonUtilities.GStr(TheObject.DBName).ToString().ToUpper() <> CommonUtilities.GStr(ActualServerName).ToString().ToUpper() And CommonUtilities.GStr(ActualServerName).Trim().Length > 0 Then
+                    If CommonUtilities.IsKnownDatabase(CommonUtilities.GStr(TheObject.DBName)) AndAlso CommonUtilities.GStr(TheObject.DBName).ToUpper() <> CommonUtilities.GStr(ActualServerName).ToUpper() And CommonUtilities.GStr(ActualServerName).Trim().Length > 0 Then
                         TheObject.DBName = ActualServerName
                     End If
                 End If

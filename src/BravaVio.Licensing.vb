@@ -346,7 +346,6 @@ Partial Public Class BravaVio
                     SetNumberOfLicenses(value, GetNumberOfLicenses(licensingDataServerActivationRefresh))
 
                     ' now update the licensed objects from the server if any
-                    Dim sc As Integer = 0
                     ' Walk backwards so that RemoveAt(i) does not shift the indexes of local
                     ' objects that have not been visited yet.
                     For i As Integer = GetLicensedObjects(value).Count - 1 To 0 Step -1
@@ -357,14 +356,13 @@ Partial Public Class BravaVio
                                 If (GetForceDisable(lo2)) Then
                                     GetLicensedObjects(value).RemoveAt(i)
                                 ElseIf ((GetLicensingMode(licensingDataServerActivationRefresh) = BravaVio.LicensingMode.TimedACTUserLicense Or GetLicensingMode(licensingDataServerActivationRefresh) = BravaVio.LicensingMode.PerpetualACTUserLicense) AndAlso
-                                (Not UCase(Trim(CStr(GetDBName(item)))).Contains(UCase(Trim(CStr(GetDBName(lo2))))) And UCase(Trim(CStr(GetDBName(lo2)))).Contains(UCase(Trim(CStr(GetDBName(item))))))) Then
+                                (Not UCase(Trim(GetDBName(item))).Contains(UCase(Trim(GetDBName(lo2)))) And UCase(Trim(GetDBName(lo2))).Contains(UCase(Trim(GetDBName(item)))))) Then
                                     GetLicensedObjects(value).RemoveAt(i)
                                 Else
                                     ' On an Id match that is neither disabled nor dropped, only
                                     ' the serial number is taken from the server. The other local
                                     ' fields stay as they are.
                                     SetSerialNumber(GetLicensedObjects(value).Item(i), GetSerialNumber(lo2))
-                                    sc += 1
                                 End If
                             End If
                         Next
@@ -416,8 +414,7 @@ Partial Public Class BravaVio
                                 ' the object is not already in the target object data
                                 ' and it is not disabled
                                 ' so add it
-                                Dim userdat As BravaVio.LicensedObjectList = GetLicensedObjects(value)
-                                userdat.Add(New BravaVio.LicensedObject(GetLicensedObjectType(item), GetName(item), GetLicensedObjectId(item), GetDBName(item), GetMachineName(item), GetSerialNumber(item), False, GetLastVerificationDate(item)))
+                                GetLicensedObjects(value).Add(New BravaVio.LicensedObject(GetLicensedObjectType(item), GetName(item), GetLicensedObjectId(item), GetDBName(item), GetMachineName(item), GetSerialNumber(item), False, GetLastVerificationDate(item)))
                             End If
                         End If
                     Next

@@ -219,10 +219,6 @@ Partial Public Class BravaVio
         Return FrameworkStore.CommonUtilities.IsInStr(Haystack, Needle)
     End Function
 
-    Friend Shared Function HtmlDecodeText(ByVal text As Object) As String
-        Return HttpUtility.HtmlDecode(DirectCast(text, String))
-    End Function
-
     Friend Shared Function HtmlDecodeValue(ByVal text As Object) As String
         Return HttpUtility.HtmlDecode(DirectCast(text, String))
     End Function
@@ -472,10 +468,10 @@ Partial Public Class BravaVio
         ''' </summary>
         <XmlElement("Name")> Public Property NameForXML() As String
             Get
-                Return DirectCast(HtmlEncodeValue(Me.Name), String)
+                Return HtmlEncodeValue(Me.Name)
             End Get
             Set(ByVal value As String)
-                Me.Name = DirectCast(HtmlDecodeValue(value), String)
+                Me.Name = HtmlDecodeValue(value)
             End Set
         End Property
         Public Property Type() As BravaVio.LicensedObjectType
@@ -496,10 +492,10 @@ Partial Public Class BravaVio
         End Property
         <XmlElement("ID")> Public Property IDForXML() As String
             Get
-                Return DirectCast(HtmlEncodeValue(Me.ID), String)
+                Return HtmlEncodeValue(Me.ID)
             End Get
             Set(ByVal value As String)
-                Me.ID = DirectCast(HtmlDecodeValue(value), String)
+                Me.ID = HtmlDecodeValue(value)
             End Set
         End Property
         <XmlIgnore()> Public Property DBName() As String
@@ -512,10 +508,10 @@ Partial Public Class BravaVio
         End Property
         <XmlElement("DBName")> Public Property DBNameForXML() As String
             Get
-                Return DirectCast(HtmlEncodeValue(Me.DBName), String)
+                Return HtmlEncodeValue(Me.DBName)
             End Get
             Set(ByVal value As String)
-                Me.DBName = DirectCast(HtmlDecodeValue(value), String)
+                Me.DBName = HtmlDecodeValue(value)
             End Set
         End Property
         <XmlIgnore()> Public Property MachineName() As String
@@ -528,10 +524,10 @@ Partial Public Class BravaVio
         End Property
         <XmlElement("MachineName")> Public Property MachineNameForXML() As String
             Get
-                Return DirectCast(HtmlEncodeValue(Me.MachineName), String)
+                Return HtmlEncodeValue(Me.MachineName)
             End Get
             Set(ByVal value As String)
-                Me.MachineName = DirectCast(HtmlDecodeValue(value), String)
+                Me.MachineName = HtmlDecodeValue(value)
             End Set
         End Property
         ''' <summary>

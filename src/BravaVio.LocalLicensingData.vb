@@ -179,7 +179,7 @@ Partial Public Class BravaVio
                     SetTrialDuration(ld, TrialPeriod)
                     SetLicensedProduct(ld, _productName)
 
-                    If New StackFrame(1).GetMethod().Name.ToString().ToUpper() <> GetLocalizedText(5254) Then
+                    If New StackFrame(1).GetMethod().Name.ToUpper() <> GetLocalizedText(5254) Then
                         SetLocalLicensingData(ld, GetLicensingMode(ld))
                     End If
 
@@ -216,7 +216,7 @@ Partial Public Class BravaVio
                 SetLicensedProduct(ld, _productName)
                 SetLicensingMode(ld, currentMode)
 
-                If New StackFrame(1).GetMethod().Name.ToString().ToUpper() <> GetLocalizedText(5254) Then SetLocalLicensingData(ld, LicensingMode.Unknown)
+                If New StackFrame(1).GetMethod().Name.ToUpper() <> GetLocalizedText(5254) Then SetLocalLicensingData(ld, LicensingMode.Unknown)
             End If
 
             If Me.Mode = LicensingMode.PerpetualACTUserLicense Or Me.Mode = LicensingMode.TimedACTUserLicense Then

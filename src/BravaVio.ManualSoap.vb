@@ -54,20 +54,20 @@ Partial Public Class BravaVio
             Dim requestStream As IO.Stream = request.GetRequestStream()
             requestStream.Write(StringToByteArray(soapRequest), 0, Len(soapRequest))
             requestStream.Close()
-            response = CStr(StreamToString(CType(request.GetResponse(), Net.HttpWebResponse).GetResponseStream()))
+            response = StreamToString(CType(request.GetResponse(), Net.HttpWebResponse).GetResponseStream())
 
             responsePattern = New Text.RegularExpressions.Regex(CStr(GetLocalizedText(7234)))
             If responsePattern.IsMatch(response) Then
                 ' The matched fragment is HTML-decoded and trimmed, then checked first as an error
                 ' response and only then as licensing data.
-                responseText = Trim(HtmlDecodeText(responsePattern.Match(response).Value))
+                responseText = Trim(HtmlDecodeValue(responsePattern.Match(response).Value))
                 If IsInString(responseText, GetLocalizedText(2708)) Then
                     Dim serializer As New Xml.Serialization.XmlSerializer(GetType(WebServiceResponse))
                     serviceResponse = CType(serializer.Deserialize(StringToStream(responseText)), WebServiceResponse)
                     ' A service response with no error message falls through, so the method
                     ' returns Nothing.
                     If Len(Trim(GetErrorMessage(serviceResponse))) > 0 Then
-                        Throw New Exception(CStr("Error Occurred In BravaVio Web Service Serial - " & Serial & " : " & GetErrorMessage(serviceResponse)))
+                        Throw New Exception("Error Occurred In BravaVio Web Service Serial - " & Serial & " : " & GetErrorMessage(serviceResponse))
                     End If
                 ElseIf responseText.Contains(CStr(GetLocalizedText(6026))) Then
                     Try
@@ -105,7 +105,7 @@ Partial Public Class BravaVio
 
         Try
             Dim sqlCnn As SqlClient.SqlConnection
-            sqlCnn = New SqlClient.SqlConnection(CStr(GetConnectionString(ActUser)))
+            sqlCnn = New SqlClient.SqlConnection(GetConnectionString(ActUser))
             sqlCnn.Open()
             Try
                 dbID = CStr(New SqlClient.SqlCommand(CStr(GetLocalizedText(8092) & CallByName(ActUser, CStr(GetLocalizedText(874)), CallType.Get) & GetLocalizedText(8200)), sqlCnn).ExecuteScalar())
@@ -127,7 +127,7 @@ Partial Public Class BravaVio
         Dim objStream As New IO.MemoryStream
 
         serializer.Serialize(objStream, Input)
-        Return CStr(StreamToString(objStream))
+        Return StreamToString(objStream)
     End Function
 
     Private Sub RefreshToken()
@@ -194,11 +194,11 @@ Partial Public Class BravaVio
             Dim requestStream As IO.Stream = request.GetRequestStream()
             requestStream.Write(StringToByteArray(soapRequest), 0, Len(soapRequest))
             requestStream.Close()
-            response = CStr(StreamToString(CType(request.GetResponse(), Net.HttpWebResponse).GetResponseStream()))
+            response = StreamToString(CType(request.GetResponse(), Net.HttpWebResponse).GetResponseStream())
 
             tokenPattern = New Text.RegularExpressions.Regex(CStr(GetLocalizedText(8852)))
             If tokenPattern.IsMatch(response) Then
-                responseText = CStr(HtmlDecodeText(tokenPattern.Match(response).Value))
+                responseText = HtmlDecodeValue(tokenPattern.Match(response).Value)
                 ' Exactly 32 characters after trimming counts as a token. The untrimmed text is
                 ' what gets stored.
                 If Len(Trim(responseText)) = 32 Then

@@ -55,10 +55,6 @@ Partial Public Class BravaVio
             ' SingleSerialException. If every entry is blank, ActStrings(0) throws
             ' ArgumentOutOfRangeException.
             If ActStrings.Count > 1 Then
-                Dim strTemp = ""
-                For ae As Integer = 0 To ActStrings.Count - 1
-                    strTemp = strTemp & ActStrings(ae) & GetLocalizedText(260)
-                Next
                 Throw New BravaVio.SingleSerialException(GetLocalizedText(768))
             End If
             LicenseData.Serial = ActStrings(0)
@@ -89,7 +85,7 @@ Partial Public Class BravaVio
                 Dim dbName As String = CStr(CallByName(FrameworkStore.CommonUtilities.DatabaseServer, GetLocalizedText(874), CallType.Get))
                 Dim actualDBName As String = ""
                 Try
-                    Dim cn As New SqlClient.SqlConnection(CStr(GetConnectionString(FrameworkStore.CommonUtilities.DatabaseServer)))
+                    Dim cn As New SqlClient.SqlConnection(GetConnectionString(FrameworkStore.CommonUtilities.DatabaseServer))
                     cn.Open()
                     Try
                         actualDBName = CStr(New SqlClient.SqlCommand(GetLocalizedText(908), cn).ExecuteScalar)
@@ -115,7 +111,7 @@ Partial Public Class BravaVio
         ' for the service.
         Try
             For x As Integer = 0 To LicenseData.LicensedObjects.Count - 1
-                If CStr(LicenseData.LicensedObjects(x).SerialNumber).Trim.Length = 0 Then
+                If LicenseData.LicensedObjects(x).SerialNumber.Trim.Length = 0 Then
                     LicenseData.LicensedObjects(x).SerialNumber = LicenseData.Serial
                 End If
             Next

@@ -50,7 +50,7 @@ Partial Public Class BravaVio
         End If
         ' The payload comes HTML-encoded inside the SOAP body, so it is decoded before
         ' deserializing.
-        Dim XMLLicensingData As String = HtmlDecodeText(XMLResponseHelper.Match(XMLResponse).Value)
+        Dim XMLLicensingData As String = HtmlDecodeValue(XMLResponseHelper.Match(XMLResponse).Value)
 
         ' Without this marker text the reply is logged and rejected before any deserializing.
         If Not XMLLicensingData.Contains(GetLocalizedText(2708)) Then

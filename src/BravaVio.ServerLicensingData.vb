@@ -48,7 +48,7 @@ Partial Public Class BravaVio
 
         ' A stored serial is about to be overwritten by data without one. This is only logged, and
         ' the write still goes ahead.
-        If Len(Trim(CStr(storedData.Serial))) > 0 And Len(Trim(CStr(LicenseData.Serial))) = 0 Then
+        If Len(Trim(storedData.Serial)) > 0 And Len(Trim(LicenseData.Serial)) = 0 Then
             Try
                 WriteEventLog("BravaVio", GetLocalizedText(5646) & storedData.Serial & GetLocalizedText(5710) & SerializeObjectXML(storedData) & GetLocalizedText(5888) & SerializeObjectXML(incomingData) & GetLocalizedText(5916) & SerializeObjectXML(LicenseData), EventLogEntryType.Warning)
             Catch ex As Exception
@@ -170,11 +170,7 @@ Partial Public Class BravaVio
                                 WriteEventLog("BravaVio", GetLocalizedText(6056) & strLic, EventLogEntryType.Information)
                             End If
 
-                            Dim T As Type
-                            Dim sNew As System.Xml.Serialization.XmlSerializer
-
-                            T = GetType(LicensingData)
-                            sNew = New System.Xml.Serialization.XmlSerializer(T)
+                            Dim sNew As New System.Xml.Serialization.XmlSerializer(GetType(LicensingData))
 
                             res = sNew.Deserialize(StringToStream(strLic))
 
@@ -253,11 +249,7 @@ Partial Public Class BravaVio
                                 WriteEventLog("BravaVio", GetLocalizedText(6056) & strLic, EventLogEntryType.Information)
                             End If
 
-                            Dim T As Type
-                            Dim sNew As System.Xml.Serialization.XmlSerializer
-
-                            T = GetType(LicensingData)
-                            sNew = New System.Xml.Serialization.XmlSerializer(T)
+                            Dim sNew As New System.Xml.Serialization.XmlSerializer(GetType(LicensingData))
                             res = sNew.Deserialize(StringToStream(strLic))
                         End If
 

@@ -282,13 +282,7 @@ Partial Module CommonUtilities
         Try
             SubKey = mKey.OpenSubKey(Key)
             If SubKey Is Nothing = False Then
-                Dim Ln As Integer
-                Dim Max As Integer
                 Values = SubKey.GetValueNames
-                Max = (Values.Length - 1)
-                For Ln = 0 To Max
-                    Dim ValueNameAt As String = Values(Ln)
-                Next
                 Ret = SubKey.GetValue(ValueName)
             End If
             ' A missing key or value yields an empty array. An exception, such as an unlisted
@@ -971,7 +965,7 @@ Partial Module CommonUtilities
     ''' <returns>The value before a given string in another string as a number</returns>
     ''' <remarks></remarks>
     Friend Function GetNumberBefore(ByVal Input As String, ByVal Needle As String) As Double
-        If Not IsInStr(Input, Needle) Then Return CType(0, Double)
+        If Not IsInStr(Input, Needle) Then Return 0
         Dim Out As Double
         ' Needle goes into the pattern as is, so it must contain no regex syntax. The match is
         ' case-sensitive, which is why ParseDuration upper-cases its input first. Only the
