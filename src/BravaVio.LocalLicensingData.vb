@@ -349,9 +349,4 @@ Partial Public Class BravaVio
         End If
     End Function
 
-#Region "FileProtectSec"
-
-
-#End Region
-
 End Class
